@@ -847,6 +847,13 @@ Public Class frmTaskAssistant
 
     End Sub
 
+    Private Sub ActiveViewEvents_SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+        If mbLogEvents Then
+            Log("TAForm.: ActiveViewEvents_SelectionChanged")
+        End If
+
+    End Sub
+
     Private Sub ActiveViewEvents_ContentsChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles mpEventHandler.ActiveViewEvents_ContentsChanged
         If mbLogEvents Then
             Log("TAForm.: ActiveViewEvents_ContentsChanged")
