@@ -1,7 +1,65 @@
+Imports System.IO
 Imports Microsoft.Win32
+Imports Esri.Apf.Apps.TaskAssistantSDK
 
-''' <summary>Test helpers: the machine settings a test puts in place and takes away again.</summary>
+''' <summary>Test helpers: the machine settings a test puts in place, and answers to the dialogs a job shows.</summary>
 Public Module TestHost
+
+    Private msInstallDir As String
+
+    ''' <summary>
+    ''' A copy of the sample install folder (settings, users, workflows) made once per run and set as
+    ''' the registry's install folder of a designer install; the registry is put back at the end.
+    ''' </summary>
+    Public Function InstallDir() As String
+        If msInstallDir Is Nothing Then
+            msInstallDir = Path.Combine(Path.GetTempPath(), "TaskAssistantTests-" & Guid.NewGuid().ToString("N"))
+            Dim sSample As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data")
+            For Each sFile As String In Directory.GetFiles(sSample, "*", SearchOption.AllDirectories)
+                Dim sTarget As String = Path.Combine(msInstallDir, "Data", sFile.Substring(sSample.Length + 1))
+                Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
+                File.Copy(sFile, sTarget)
+            Next
+            Dim restore As IDisposable = InstallKey(msInstallDir, True)
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() restore.Dispose()
+        End If
+        Return msInstallDir
+    End Function
+
+    ''' <summary>The window as the example host makes it, over a fresh sample session, with an empty step configuration and no user copy of it.</summary>
+    Public Function NewWindow(Optional ByVal bTaskAssistantOn As Boolean = True) As Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant
+        InstallDir()
+        StepConfiguration.Instance.ClearAllContent()
+        File.Delete(New StepPropertyGrid().LocalUserConfigFile)
+        Return New Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant(TaskAssistantHost.SampleHost.Build(bTaskAssistantOn), True)
+    End Function
+
+    ''' <summary>
+    ''' Runs the action; the modal dialogs it opens are answered in turn by the functions given,
+    ''' each getting the dialog's form and closing it.
+    ''' </summary>
+    Public Function Answering(ByVal action As Action, ByVal ParamArray answers() As Action(Of Form)) As Integer
+        Dim pending As New Queue(Of Action(Of Form))(answers)
+        Dim answered As Integer = 0
+        Dim before As List(Of Form) = System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToList()
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick, Sub()
+                                       Dim dialog As Form = System.Windows.Forms.Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso Not before.Contains(f))
+                                       If dialog Is Nothing OrElse pending.Count = 0 Then Return
+                                       before.Add(dialog)
+                                       answered += 1
+                                       pending.Dequeue()(dialog)
+                                   End Sub
+            timer.Start()
+            action()
+        End Using
+        Return answered
+    End Function
+
+    ''' <summary>An answer that closes a message box or dialog with the result.</summary>
+    Public Function Reply(ByVal result As DialogResult) As Action(Of Form)
+        Return Sub(f) f.DialogResult = result
+    End Function
 
     ''' <summary>
     ''' Sets HKLM\SOFTWARE\TaskAssistant (InstallDir, and Designer = 1 when bDesigner) or, with
@@ -14,16 +72,16 @@ Public Module TestHost
     End Function
 
     Private Function ReadKey() As Dictionary(Of String, Object)
-        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(Esri.Apf.Apps.TaskAssistantSDK.TAMRegistryHelper.KeyPath)
+        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(TAMRegistryHelper.KeyPath)
             If key Is Nothing Then Return Nothing
             Return key.GetValueNames().ToDictionary(Function(n) n, Function(n) key.GetValue(n))
         End Using
     End Function
 
     Private Sub WriteKey(ByVal values As Dictionary(Of String, Object))
-        Registry.LocalMachine.DeleteSubKeyTree(Esri.Apf.Apps.TaskAssistantSDK.TAMRegistryHelper.KeyPath, False)
+        Registry.LocalMachine.DeleteSubKeyTree(TAMRegistryHelper.KeyPath, False)
         If values Is Nothing Then Return
-        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(Esri.Apf.Apps.TaskAssistantSDK.TAMRegistryHelper.KeyPath)
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(TAMRegistryHelper.KeyPath)
             For Each v In values
                 key.SetValue(v.Key, v.Value)
             Next
