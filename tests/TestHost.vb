@@ -26,12 +26,37 @@ Public Module TestHost
         Return msInstallDir
     End Function
 
-    ''' <summary>The window as the example host makes it, over a fresh sample session, with an empty step configuration and no user copy of it.</summary>
-    Public Function NewWindow(Optional ByVal bTaskAssistantOn As Boolean = True) As Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant
+    ''' <summary>The window as the example host makes it, over the session, with an empty step configuration and no user copy of it.</summary>
+    Public Function NewWindow(ByVal app As ESRI.ArcGIS.Framework.Application) As Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant
         InstallDir()
         StepConfiguration.Instance.ClearAllContent()
         File.Delete(New StepPropertyGrid().LocalUserConfigFile)
-        Return New Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant(TaskAssistantHost.SampleHost.Build(bTaskAssistantOn), True)
+        Return New Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant(app, True)
+    End Function
+
+    ''' <summary>The node of the step with that name.</summary>
+    Public Function StepNode(ByVal w As Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant, ByVal sName As String) As TreeNode
+        Return w.TaskAssistantControl.TreeView.Nodes.Cast(Of TreeNode).SelectMany(Function(r) r.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = sName)
+    End Function
+
+    ''' <summary>The user presses the keys on the control.</summary>
+    Public Function Press(ByVal target As Control, ByVal keys As Keys) As KeyEventArgs
+        Dim e As New KeyEventArgs(keys)
+        GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, {e})
+        Return e
+    End Function
+
+    ''' <summary>An answer to an open or save file dialog: the file name, then OK.</summary>
+    Public Function FileName(ByVal sFile As String) As Action(Of Form)
+        Return Sub(f)
+                   Dim box As ComboBox = AllControls(f).OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+                   box.Text = sFile
+                   CType(f.AcceptButton, Button).PerformClick()
+               End Sub
+    End Function
+
+    Private Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
     End Function
 
     ''' <summary>

@@ -6,7 +6,7 @@ Public Class WindowTests
 
     <Fact>
     Public Sub StartGathersTheConfigurationAndLoadsTheDocumentsWorkflow()
-        Using w = NewWindow()
+        Using w = NewWindow(TaskAssistantHost.SampleHost.Build())
             Dim config As StepConfiguration = StepConfiguration.Instance
             Assert.Equal(New String() {"Layers", "Inset"}, config.GetDataFrameNames().Cast(Of String))
             Assert.Equal(New String() {"Residential", "Commercial"}, config.GetLayerItem("Layers", "Parcels").Subtypes)
@@ -24,7 +24,7 @@ Public Class WindowTests
 
     <Fact>
     Public Sub WithTheExtensionOffNothingIsGatheredOrLoaded()
-        Using w = NewWindow(bTaskAssistantOn:=False)
+        Using w = NewWindow(TaskAssistantHost.SampleHost.Build(bTaskAssistantOn:=False))
             Assert.Empty(StepConfiguration.Instance.GetDataFrameNames())
             Assert.Empty(StepConfiguration.Instance.GetAllCommandItems())
             Assert.False(File.Exists(w.StepDesigner.LocalUserConfigFile))
