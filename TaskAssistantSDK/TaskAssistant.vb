@@ -92,7 +92,7 @@ Public Class TaskAssistant
     ''' <summary>The workflow of the selected node, else the last one opened; while none is open, the switches a new one starts with.</summary>
     Public ReadOnly Property WorkflowItem As WorkflowItem
         Get
-            Dim root As TreeNode = WorkflowNode(mTree.SelectedNode)
+            Dim root As TreeNode = WorkflowNode(SelectedNode())
             If root Is Nothing AndAlso mTree.Nodes.Count > 0 Then root = mTree.Nodes(mTree.Nodes.Count - 1)
             If root Is Nothing Then Return mNoWorkflow
             Return CType(root.Tag, WorkflowItem)
@@ -148,8 +148,8 @@ Public Class TaskAssistant
 
     Public Property SelectedStep As StepInfo
         Get
-            If mTree.SelectedNode Is Nothing Then Return Nothing
-            Return TryCast(mTree.SelectedNode.Tag, StepInfo)
+            If SelectedNode() Is Nothing Then Return Nothing
+            Return TryCast(SelectedNode().Tag, StepInfo)
         End Get
         Set(ByVal value As StepInfo)
             mTree.SelectedNode = If(value Is Nothing, Nothing, FindNode(value))
@@ -236,7 +236,7 @@ Public Class TaskAssistant
 
     ''' <summary>Inserts the step after the selected step (or last in the current workflow); with no workflow open, a new one is started.</summary>
     Public Sub AddNewStep(ByVal stepInfo As StepInfo)
-        Dim sel As TreeNode = mTree.SelectedNode
+        Dim sel As TreeNode = SelectedNode()
         Dim root As TreeNode = WorkflowNode(sel)
         If root Is Nothing AndAlso mTree.Nodes.Count > 0 Then root = mTree.Nodes(mTree.Nodes.Count - 1)
         If root Is Nothing Then
@@ -430,6 +430,12 @@ Public Class TaskAssistant
         Return StepNodes().FirstOrDefault(Function(n) CType(n.Tag, StepInfo).CompareTo(s) = 0)
     End Function
 
+    ''' <summary>The selected node; Nothing when it was removed from the tree.</summary>
+    Private Function SelectedNode() As TreeNode
+        If mTree.SelectedNode Is Nothing OrElse mTree.SelectedNode.TreeView IsNot mTree Then Return Nothing
+        Return mTree.SelectedNode
+    End Function
+
     Private Shared Function WorkflowNode(ByVal node As TreeNode) As TreeNode
         If node Is Nothing Then Return Nothing
         Return If(node.Parent, node)
@@ -459,10 +465,10 @@ Public Class TaskAssistant
                 If s IsNot Nothing Then RaiseEvent ExecuteStep(Me, New StepEventArgs(s))
             Case Keys.Delete
                 If s Is Nothing OrElse mMode <> enumTAMode.Editing Then Return
-                Dim node As TreeNode = mTree.SelectedNode
+                Dim node As TreeNode = SelectedNode()
                 CType(node.Parent.Tag, WorkflowItem).Changed = True
-                node.Remove()
                 RaiseEvent DeleteStep(Me, New StepEventArgs(s))
+                node.Remove()
             Case Else
                 Return
         End Select

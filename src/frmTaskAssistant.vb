@@ -1379,7 +1379,7 @@ Public Class frmTaskAssistant
                 ' Removing Designer shifts the pages after it down by one. For example, with
                 ' Help 0, History 1, Designer 2 and Properties 3 and Properties selected,
                 ' index 3 becomes 2.
-                If tabTaskAssistant.SelectedTab Is tabProperties Then
+                If iSelIdx > 0 AndAlso tabTaskAssistant.SelectedTab Is tabProperties Then
                     iSelIdx = iSelIdx - 1
                 End If
             End If
@@ -2320,7 +2320,7 @@ Public Class frmTaskAssistant
         ' Only handle special keys if designer mode is active & the tabs have focus
         '
         If tabTaskAssistant.SelectedTab Is tabDesigner AndAlso _
-           ((Me.ActiveControl Is tabTaskAssistant) Or (Me.ActiveControl Is StepPropertyGrid2)) Then
+           ((tabTaskAssistant.ContainsFocus) Or (StepPropertyGrid2.ContainsFocus)) Then
             ' KeyPreview is on, so the form sees keys before its children. Designer shortcuts
             ' are forwarded only when the Designer tab is shown and the tab control or grid is
             ' active.

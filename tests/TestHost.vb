@@ -46,6 +46,11 @@ Public Module TestHost
         Return e
     End Function
 
+    ''' <summary>The user clicks a tool strip button: its tool strip reports the click.</summary>
+    Public Sub Click(ByVal button As ToolStripItem)
+        GetType(ToolStrip).GetMethod("OnItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(button.Owner, {New ToolStripItemClickedEventArgs(button)})
+    End Sub
+
     ''' <summary>An answer to an open or save file dialog: the file name, then OK.</summary>
     Public Function FileName(ByVal sFile As String) As Action(Of Form)
         Return Sub(f)
