@@ -9,13 +9,6 @@ Public Class HistoryJobTests
         Return w.lvwHistory.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray()
     End Function
 
-    ''' <summary>The window is shown on that tab, as the user sees it.</summary>
-    Private Shared Sub ShowTab(ByVal w As frmTaskAssistant, ByVal tab As TabPage)
-        w.Show()
-        w.tabTaskAssistant.SelectedTab = tab
-        Application.DoEvents()
-    End Sub
-
     <Fact>
     Public Sub HistoryIsSavedClearedAndLoadedAgain()
         Dim sFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".txt")

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports Microsoft.Win32
 Imports Esri.Apf.Apps.TaskAssistantSDK
+Imports Esri.Apf.Apps.TaskAssistantSDK.Arcmap
 
 ''' <summary>Test helpers: the machine settings a test puts in place, and answers to the dialogs a job shows.</summary>
 Public Module TestHost
@@ -27,15 +28,22 @@ Public Module TestHost
     End Function
 
     ''' <summary>The window as the example host makes it, over the session, with an empty step configuration and no user copy of it.</summary>
-    Public Function NewWindow(ByVal app As ESRI.ArcGIS.Framework.Application) As Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant
+    Public Function NewWindow(ByVal app As ESRI.ArcGIS.Framework.Application) As frmTaskAssistant
         InstallDir()
         StepConfiguration.Instance.ClearAllContent()
         File.Delete(New StepPropertyGrid().LocalUserConfigFile)
-        Return New Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant(app, True)
+        Return New frmTaskAssistant(app, True)
     End Function
 
+    ''' <summary>The window is shown on that tab, as the user sees it.</summary>
+    Public Sub ShowTab(ByVal w As frmTaskAssistant, ByVal tab As TabPage)
+        w.Show()
+        w.tabTaskAssistant.SelectedTab = tab
+        Application.DoEvents()
+    End Sub
+
     ''' <summary>The node of the step with that name.</summary>
-    Public Function StepNode(ByVal w As Esri.Apf.Apps.TaskAssistantSDK.Arcmap.frmTaskAssistant, ByVal sName As String) As TreeNode
+    Public Function StepNode(ByVal w As frmTaskAssistant, ByVal sName As String) As TreeNode
         Return w.TaskAssistantControl.TreeView.Nodes.Cast(Of TreeNode).SelectMany(Function(r) r.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = sName)
     End Function
 
