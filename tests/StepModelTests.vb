@@ -51,6 +51,20 @@ Public Class StepModelTests
     End Sub
 
     <Fact>
+    Public Sub WhatIsGatheredComesBackEqualFromTheConfigurationFile()
+        Using w = NewWindow(TaskAssistantHost.SampleHost.Build())
+            Dim config As StepConfiguration = StepConfiguration.Instance
+            Assert.Equal({3, 1, 1, 1}, {config.GetAllGPTools().Count, config.GetAllConstructionTools().Count, config.GetAllSnapCmds().Count, config.GetAllSnapAgentNames().Count})
+            Dim gathered As String = config.ToXml().ToString()
+
+            config.ClearAllContent()
+            w.StepDesigner.LoadConfigFileOnStartup()
+
+            Assert.Equal(gathered, config.ToXml().ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CommandCategoryMatchesCaptionsWithoutAmpersands()
         StepConfiguration.Instance.ClearAllContent()
         StepConfiguration.Instance.AddArcCommandItem("View", New ArcCommandItemConfig("Host.ZoomIn;View;Zoom &In"))
