@@ -23,8 +23,30 @@ Public Module TestHost
             Next
             Dim restore As IDisposable = InstallKey(msInstallDir, True)
             AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() restore.Dispose()
+            TAFormConfig.Instance = New TAFormConfig
         End If
         Return msInstallDir
+    End Function
+
+    ''' <summary>
+    ''' Sets these keys (Nothing removes one) in the install folder's settings file and reads the settings again;
+    ''' disposing puts the file and the settings back.
+    ''' </summary>
+    Public Function Settings(ByVal ParamArray keysAndValues() As String) As IDisposable
+        Dim sFile As String = Path.Combine(InstallDir(), "Data", "resources", "Config", "TaskAssistantManager.dll.config")
+        Dim sSaved As String = File.ReadAllText(sFile)
+        Dim x As XElement = XElement.Parse(sSaved)
+        For i As Integer = 0 To keysAndValues.Length - 1 Step 2
+            Dim sKey As String = keysAndValues(i)
+            x.<TaskAssistantForm>.<add>.Where(Function(a) a.@key = sKey).Remove()
+            If keysAndValues(i + 1) IsNot Nothing Then x.<TaskAssistantForm>.Single().Add(<add key=<%= sKey %> value=<%= keysAndValues(i + 1) %>/>)
+        Next
+        x.Save(sFile)
+        TAFormConfig.Instance = New TAFormConfig
+        Return New Restore(Sub()
+                               File.WriteAllText(sFile, sSaved)
+                               TAFormConfig.Instance = New TAFormConfig
+                           End Sub)
     End Function
 
     ''' <summary>The window as the example host makes it, over the session, with an empty step configuration and no user copy of it.</summary>
