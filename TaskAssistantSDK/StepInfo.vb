@@ -302,9 +302,16 @@ Public Class LayerInfo
 
     Friend ReadOnly Property HasSettings As Boolean
         Get
-            Return {Visibility, TOCHighlight, Selectable, Vertex, Edge, [End]}.Any(Function(v) v <> StepInfo.enumChangeState.Unset)
+            Return ToString().Length > 0
         End Get
     End Property
+
+    ''' <summary>The settings that are not unset, e.g. "Visibility ON, Selectable OFF".</summary>
+    Public Overrides Function ToString() As String
+        Return String.Join(", ", From p In TypeDescriptor.GetProperties(Me).Cast(Of PropertyDescriptor)() Let v = p.GetValue(Me)
+                                 Where TypeOf v Is StepInfo.enumChangeState AndAlso CType(v, StepInfo.enumChangeState) <> StepInfo.enumChangeState.Unset
+                                 Select p.Name & " " & v.ToString())
+    End Function
 End Class
 
 ''' <summary>The commands a step runs, in order.</summary>
