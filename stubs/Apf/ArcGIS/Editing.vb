@@ -96,13 +96,6 @@ Namespace Esri.Apf.ArcGIS.Editing
             End Get
         End Property
 
-        ''' <summary>The class to create the agent again from.</summary>
-        Public ReadOnly Property AgentClass As Type
-            Get
-                Return SnapAgent.GetType()
-            End Get
-        End Property
-
     End Class
 
     ''' <summary>Every snap agent class registered in the host's snap agent category, keyed by agent name.</summary>
