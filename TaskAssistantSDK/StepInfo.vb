@@ -302,7 +302,7 @@ Public Class LayerInfo
 
     Friend ReadOnly Property HasSettings As Boolean
         Get
-            Return ToString().Length > 0
+            Return {Visibility, TOCHighlight, Selectable, Vertex, Edge, [End]}.Any(Function(v) v <> StepInfo.enumChangeState.Unset)
         End Get
     End Property
 

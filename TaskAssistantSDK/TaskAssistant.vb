@@ -202,8 +202,7 @@ Public Class TaskAssistant
         Dim sFolder As String = WorkflowFolder()
         If Not Directory.Exists(sFolder) Then Return
         For Each sFile As String In Directory.GetFiles(sFolder, "*.xml").OrderBy(Function(f) f)
-            Dim steps As List(Of StepInfo) = Nothing
-            If Not WorkflowItem.FromXml(XElement.Load(sFile), steps).AutoLoadsWith(sDocumentTitle) Then Continue For
+            If Not WorkflowItem.FromXml(XElement.Load(sFile)).AutoLoadsWith(sDocumentTitle) Then Continue For
             Dim open As TreeNode = WorkflowNodes().FirstOrDefault(Function(n) CType(n.Tag, WorkflowItem).FileName = sFile)
             If open IsNot Nothing Then
                 If Not bReload Then Continue For
@@ -221,12 +220,12 @@ Public Class TaskAssistant
 
     Public Sub LoadWorkflowXML(ByVal sXml As String, ByVal sFile As String)
         RaiseEvent BeginLoadWorkflowXML(Me, New WorkflowXMLEventArgs())
-        Dim steps As List(Of StepInfo) = Nothing
-        Dim wf As WorkflowItem = WorkflowItem.FromXml(XElement.Parse(sXml), steps)
+        Dim x As XElement = XElement.Parse(sXml)
+        Dim wf As WorkflowItem = WorkflowItem.FromXml(x)
         wf.FileName = sFile
         Dim root As TreeNode = AddWorkflowNode(wf)
-        For Each s As StepInfo In steps
-            root.Nodes.Add(NewStepNode(s))
+        For Each s As XElement In x.<Steps>.<Step>
+            root.Nodes.Add(NewStepNode(StepInfo.FromXml(s)))
         Next
         root.Expand()
         mTree.SelectedNode = root

@@ -31,11 +31,10 @@ Public Class WorkflowItem
                </Workflow>
     End Function
 
-    Public Shared Function FromXml(ByVal x As XElement, ByRef steps As List(Of StepInfo)) As WorkflowItem
+    Public Shared Function FromXml(ByVal x As XElement) As WorkflowItem
         Dim wf As New WorkflowItem With {.Name = x.@Name, .LogHistory = CBool(If(x.@LogHistory, "True")), .LockSteps = CBool(If(x.@LockSteps, "False")),
                                          .EvaluateSteps = CBool(If(x.@EvaluateSteps, "False")), .EnforceStepOrder = CBool(If(x.@EnforceStepOrder, "False"))}
         wf.AutoLoad.AddRange(From d In x.<AutoLoad>.<Document> Select d.Value)
-        steps = (From s In x.<Steps>.<Step> Select StepInfo.FromXml(s)).ToList()
         Return wf
     End Function
 End Class
