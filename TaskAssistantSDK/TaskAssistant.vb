@@ -284,15 +284,16 @@ Public Class TaskAssistant
     ''' user agrees (an untitled one asks for a file name).
     ''' </summary>
     Public Sub CloseWorkflow(ByVal bPrompt As Boolean)
-        For Each root As TreeNode In WorkflowNodes().ToList()
+        Dim roots As List(Of TreeNode) = WorkflowNodes().ToList()
+        For Each root As TreeNode In roots
             Dim wf As WorkflowItem = CType(root.Tag, WorkflowItem)
             If bPrompt AndAlso wf.Changed AndAlso MessageBox.Show("Save the changes to the workflow '" & wf.Name & "'?", ApplicationName,
                                                                     MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                 WriteWorkflow(root)
             End If
             root.Remove()
-            RaiseEvent ClosedWorkflow(Me, New WorkflowEventArgs())
         Next
+        If roots.Count > 0 Then RaiseEvent ClosedWorkflow(Me, New WorkflowEventArgs())
     End Sub
 
     ''' <summary>Writes the workflow to its file, or to one the user names; nothing when the user cancels.</summary>

@@ -77,13 +77,21 @@ Public Class DocumentJobTests
             Assert.Equal(0, w.TaskAssistantControl.TreeView.Nodes.Count)
 
             SampleHost.OpenParcels(app)
+            Dim sLakes As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
+            File.WriteAllText(sLakes, "<Workflow Name=""Lakes"" LogHistory=""true"" LockSteps=""false"" EvaluateSteps=""false"" EnforceStepOrder=""false""><Steps/></Workflow>")
+            w.TaskAssistantControl.LoadWorkflowFile(sLakes)
+            w.TaskAssistantControl.AddNewStep(New StepInfo With {.Name = "Map the shore"})
             w.TaskAssistantControl.TreeView.SelectedNode = StepNode(w, "Check the inset")
             w.TaskAssistantControl.AddNewStep(New StepInfo With {.Name = "Print the map"})
+            Click(w.tbtnLogHistory)
             Try
-                Assert.Equal(1, Answering(Sub() app.Document.Close(), Reply(DialogResult.Yes)))
+                ' Each workflow is saved with its own switches, not the toolbar's.
+                Assert.Equal(2, Answering(Sub() app.Document.Close(), Reply(DialogResult.Yes), Reply(DialogResult.Yes)))
                 Assert.Contains("Print the map", File.ReadAllText(sFile))
+                Assert.Equal({"false", "true"}, {XElement.Load(sFile).@LogHistory, XElement.Load(sLakes).@LogHistory})
             Finally
                 File.WriteAllText(sFile, sBefore)
+                File.Delete(sLakes)
             End Try
         End Using
     End Sub
