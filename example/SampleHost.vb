@@ -22,7 +22,7 @@ Public Module SampleHost
     ''' <summary>The sample session; the task assistant extension is enabled unless bTaskAssistantOn is False.</summary>
     Public Function Build(Optional ByVal bTaskAssistantOn As Boolean = True) As Application
         Dim app As New Application
-        app.Extensions.Add(New ESRI.ArcGIS.Editor.Editor())
+        app.Extensions.Add(New ESRI.ArcGIS.Editor.Editor() With {.DefaultTask = New CreateNewFeatureTask()})
         app.Extensions.Add(New Extension("Task Assistant", TaskAssistantExtension, If(bTaskAssistantOn, esriExtensionState.esriESEnabled, esriExtensionState.esriESDisabled)))
 
         For Each sCategory As String In {CommandsCategory, EditTasksCategory, PolygonToolsCategory, SnapAgentsCategory}

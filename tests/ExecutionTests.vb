@@ -18,6 +18,7 @@ Public Class ExecutionTests
         Dim app = SampleHost.Build()
         Dim editor As Editor = SampleHost.Editor(app)
         editor.StartEditing(app.Document.FocusMap)
+        Dim task As IEditTask = editor.CurrentTask
         Using w = NewWindow(app)
             Dim executed As New List(Of String)
             AddHandler w.StepInfoExecute1.StepExecuted, Sub(s, e) executed.Add(e.StepInfo.Name)
@@ -26,7 +27,7 @@ Public Class ExecutionTests
             Assert.Equal("Residential lot", editor.CurrentTemplate.Name)
             Assert.Equal("Polygon", app.CurrentTool.Caption)
             Assert.True(app.Document.CommandBars.Items.Single(Function(i) i.Caption = "Point Snapping").Command.Checked)
-            Assert.Null(editor.CurrentTask)
+            Assert.Same(task, editor.CurrentTask)
 
             Execute(w, "Select the new lot")
             Assert.Equal("Select Features", app.CurrentTool.Caption)
@@ -42,6 +43,7 @@ Public Class ExecutionTests
         Dim app = SampleHost.Build()
         Dim editor As Editor = SampleHost.Editor(app)
         editor.StartEditing(app.Document.FocusMap)
+        editor.CurrentTask = New ReshapeFeatureTask()
         editor.ClassicSnapping = True
         Registry.SetValue("HKEY_CURRENT_USER\Software\ArcMap\Editor", "UseTemplates", 0)
         Try

@@ -1,5 +1,6 @@
 ' Stand-in for the host application's API (ESRI.ArcGIS.Editor): the editor with its edit state,
-' current template, task and target layer, snapping environment and template events, kept in
+' current template, task and target layer (as in the host, editing starts with a task and the first
+' feature layer as target when none is set), snapping environment and template events, kept in
 ' memory. The host itself is not rebuilt.
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.esriSystem
@@ -112,6 +113,8 @@ Namespace ESRI.ArcGIS.Editor
         Public ReadOnly Property CurrentLayer As IFeatureLayer Implements IEditLayers.CurrentLayer
         Public ReadOnly Property CurrentSubtype As Integer Implements IEditLayers.CurrentSubtype
         Public ReadOnly Property SnapAgents As New List(Of ISnapAgent)
+        ''' <summary>The task editing starts with while none is current (the host's Create New Feature), handed in by the host.</summary>
+        Public Property DefaultTask As IEditTask
 
         Public Sub SetCurrentLayer(ByVal layer As IFeatureLayer, ByVal subtype As Integer) Implements IEditLayers.SetCurrentLayer
             _CurrentLayer = layer
@@ -121,6 +124,15 @@ Namespace ESRI.ArcGIS.Editor
         Public Sub StartEditing(ByVal ipMap As IMap)
             Map = ipMap
             EditState = esriEditState.esriStateEditing
+            If CurrentTask Is Nothing Then CurrentTask = DefaultTask
+            If CurrentLayer Is Nothing Then
+                Dim layers As IEnumLayer = ipMap.Layers(Nothing, True)
+                Dim ipLayer As ILayer = layers.Next()
+                Do Until ipLayer Is Nothing OrElse TypeOf ipLayer Is IFeatureLayer
+                    ipLayer = layers.Next()
+                Loop
+                SetCurrentLayer(TryCast(ipLayer, IFeatureLayer), 0)
+            End If
         End Sub
 
         Public Sub StopEditing()
