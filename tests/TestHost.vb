@@ -22,7 +22,7 @@ Public Module TestHost
                 File.Copy(sFile, sTarget)
             Next
             Dim restore As IDisposable = InstallKey(msInstallDir, True)
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() restore.Dispose()
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() restore.Dispose()
             TAFormConfig.Instance = New TAFormConfig
         End If
         Return msInstallDir
