@@ -216,7 +216,7 @@ Public Class CreateStepFromMxd
             End If
 
         Catch ex As Exception
-
+            LogException("CreateStepFromEnvironment: ", ex)
         Finally
             newStep.ForceProperties = False
             epBaseEditor = Nothing

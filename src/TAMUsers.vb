@@ -34,9 +34,8 @@ Public Class TAMUsers
                 ' See if the user is a designer
                 ReadParams()
                 If Not mpParams Is Nothing Then
-                    ' Any entry keyed by the user's full name counts here, whatever its value.
-                    ' Designers lists only entries whose value is "Designer".
-                    If mpParams.HasParameter(mUserUtil.FullCurrentUserName) Then
+                    ' Only an entry valued "Designer" counts, as in Designers.
+                    If mpParams.ReadString(mUserUtil.FullCurrentUserName) = "Designer" Then
                         bIsDesigner = True
                     End If
                 End If
@@ -116,6 +115,7 @@ Public Class TAMUsers
             Try
                 TextFileIO.PutFileAsString(msUserFile, s)
             Catch e1 As Exception
+                strMsg = e1.Message
             End Try
         End If
         If strMsg.Length > 0 Then Throw New ApplicationException(strMsg)

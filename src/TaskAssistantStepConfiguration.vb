@@ -218,7 +218,7 @@ Public Sub InitFromMxd(ByVal bAppendMxdItemsToConfig As Boolean)
         Log("TaskAssistantStepConfiguration InitFromMxd - done gp items")
 
     Catch ex As Exception
-
+        LogException("TaskAssistantStepConfiguration InitFromMxd exception", ex)
     Finally
 
         oManipApp = Nothing

@@ -1768,7 +1768,7 @@ Public Class frmTaskAssistant
             ' Updates can introduce delimiters, so here they are eliminated, and 
             ' the CrLf changed to a space from the notes user-input
             '
-            sNewNote = Replace(sNewNote, "'", "")
+            sNewNote = Replace(sNewNote, ";", "")
             ' A CrLf or tab left in a note would break the one-line-per-entry layout that
             ' GetHistoryAsString writes and LoadHistory reads back. A split line would then
             ' fail the field count check.
@@ -1777,6 +1777,7 @@ Public Class frmTaskAssistant
             '
             pLVItem.SubItems(3).Text = sNewNote
         End If
+        frmNote.Dispose()
     End Sub
     Public Sub LoadHistoryEntry(ByVal strTask As String, _
                                 ByVal strUser As String, _

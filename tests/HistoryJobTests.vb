@@ -67,12 +67,12 @@ Public Class HistoryJobTests
                                            If bOk Then notes.btnOk.PerformClick() Else notes.btnCancel.PerformClick()
                                        End Sub
                             End Function
-            Assert.Equal(1, Answering(Sub() w.mnuEditNotes.PerformClick(), typeNotes("it's" & vbCrLf & "done" & vbTab & "now" & New String("x"c, 2000), True)))
-            Assert.Equal("its done now" & New String("x"c, 1024 - 14), entry.SubItems(3).Text)
+            Assert.Equal(1, Answering(Sub() w.mnuEditNotes.PerformClick(), typeNotes("it's;" & vbCrLf & "done" & vbTab & "now" & New String("x"c, 2000), True)))
+            Assert.Equal("it's done now" & New String("x"c, 1024 - 15), entry.SubItems(3).Text)
 
             Assert.Equal(1, Answering(Sub() GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(w.lvwHistory, {EventArgs.Empty}),
                                       typeNotes("changed", False)))
-            Assert.StartsWith("its done now", entry.SubItems(3).Text)
+            Assert.StartsWith("it's done now", entry.SubItems(3).Text)
         End Using
     End Sub
 

@@ -69,6 +69,8 @@ Public Class SettingsTests
             Assert.Equal(New UserUtil().CurrentUserIsAdministrator, users.CurrentUserIsDesigner)
 
             File.WriteAllText(sFile, "<Users><add key=""" & sMe & """ value=""Viewer"" /></Users>")
+            Assert.Equal(New UserUtil().CurrentUserIsAdministrator, New TAMUsers().CurrentUserIsDesigner)
+            File.WriteAllText(sFile, "<Users><add key=""" & sMe & """ value=""Designer"" /></Users>")
             Assert.True(New TAMUsers().CurrentUserIsDesigner)
 
             File.WriteAllText(sFile, "<Users><add key=""CORP\ann"" value=""Designer"" /><add key=""CORP\bob"" value=""Viewer"" /></Users>")
@@ -76,6 +78,12 @@ Public Class SettingsTests
             users.RemoveDesigners()
             users.WriteParams()
             Assert.Equal({"CORP\bob"}, New TAMUsers().Params.RawParameters.Keys.Cast(Of String))
+            users = New TAMUsers
+            users.RemoveDesigners()
+            File.Delete(sFile)
+            Directory.CreateDirectory(sFile)
+            Assert.Throws(Of ApplicationException)(Sub() users.WriteParams())
+            Directory.Delete(sFile)
 
             File.Delete(sFile)
             users = New TAMUsers
