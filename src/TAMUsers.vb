@@ -19,7 +19,7 @@ Public Class TAMUsers
         Dim regHelper As New TAMRegistryHelper
         Dim installPath As String = regHelper.GetInstallPath
         regHelper = Nothing
-        msUserFile = installPath & "\\" & "Data" & "\\" & "resources" & "\\" & "Config" & "\\" & "TaskAssistantUsers.xml"
+        msUserFile = installPath & "\\" & "Data" & "\\" & "resources" & "\\" & "Config" & "\\" & msFileName
 
         mbReadFile = False
     End Sub

@@ -2481,8 +2481,8 @@ Public Class frmTaskAssistant
     End Sub
 
     ''' <summary>
-    ''' Finds the extension by CLSID through FindExtensionByCLSID. Only a State of exactly 1
-    ''' counts as enabled.
+    ''' Finds the extension by CLSID through FindExtensionByCLSID. Only the esriESEnabled state
+    ''' counts.
     ''' </summary>
     Public Function IsExtensionEnabled() As Boolean
         Dim UID As ESRI.ArcGIS.esriSystem.UID
@@ -2490,7 +2490,7 @@ Public Class frmTaskAssistant
         UID.Value = "{A9B14990-7D97-4fd6-9717-7017700F386E}"
         Dim exConfig As ESRI.ArcGIS.esriSystem.IExtensionConfig
         exConfig = mpApp.Application.FindExtensionByCLSID(UID)
-        Return (exConfig.State = 1)
+        Return (exConfig.State = ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled)
     End Function
 #End Region
 
