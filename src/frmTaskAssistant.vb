@@ -309,7 +309,7 @@ Public Class frmTaskAssistant
                     StepInfoExecute1.TaskAssistant = TaskAssistant1
                 End If
 
-                StepInfoExecute1.Host = CType(Me, ITaskAssistantControlHost)
+                StepInfoExecute1.Host = Me
                 Try
                     StepInfoExecute1.ArcMapHasStarted(mpApp.Application)
                 Catch ex As Exception
@@ -886,11 +886,10 @@ Public Class frmTaskAssistant
 
         If Me.IsExtensionEnabled Then
             Dim ipLayer As ESRI.ArcGIS.Carto.ILayer
-            Dim temp As Object = e.Item
             Dim map_name As String
 
             Try
-                ipLayer = CType(temp, ESRI.ArcGIS.Carto.ILayer)
+                ipLayer = CType(e.Item, ESRI.ArcGIS.Carto.ILayer)
 
                 ' If the active view is not an IMap, this cast throws and the layer is not
                 ' added. The exception is logged.
@@ -913,11 +912,10 @@ Public Class frmTaskAssistant
 
         If Me.IsExtensionEnabled Then
             Dim ipLayer As ESRI.ArcGIS.Carto.ILayer
-            Dim temp As Object = e.Item
             Dim map_name As String
 
             Try
-                ipLayer = CType(temp, ESRI.ArcGIS.Carto.ILayer)
+                ipLayer = CType(e.Item, ESRI.ArcGIS.Carto.ILayer)
 
                 map_name = CType(e.ActiveView, ESRI.ArcGIS.Carto.IMap).Name
                 RemoveLayer(map_name, ipLayer)
