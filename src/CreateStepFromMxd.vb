@@ -97,8 +97,8 @@ Public Class CreateStepFromMxd
                     newStep.EditTask = ipTask.Name
 
                     Dim ipTargetLayer As ILayer = epBaseEditor.TargetLayer
-                    Dim templatelItem As String = epBaseEditor.TargetLayerSubtype
-                    Dim layer As New TargetLayerItem(ipTargetLayer.Name, templatelItem)
+                    Dim sSubtype As String = epBaseEditor.TargetLayerSubtype
+                    Dim layer As New TargetLayerItem(ipTargetLayer.Name, sSubtype)
                     newStep.TargetLayer = layer
                 End If
 

@@ -37,12 +37,12 @@ Public Class TAFormConfig
         Try
             'In CC3_2 the TAM config file was moved to
             'the Data/resources/Config folder
-            'So, if GDBPath does not exist, dont add to Config constructor
+            'So, if the install path does not exist, dont add to Config constructor
             Dim regTamHelper As New TAMRegistryHelper
-            Dim GDBPath As String = regTamHelper.GetInstallPath()
+            Dim installPath As String = regTamHelper.GetInstallPath()
             regTamHelper = Nothing
-            If GDBPath.Length > 0 Then
-                Me.ConfigFile = GDBPath & "\\Data\\resources\\Config\\TaskAssistantManager.dll"
+            If installPath.Length > 0 Then
+                Me.ConfigFile = installPath & "\\Data\\resources\\Config\\TaskAssistantManager.dll"
             End If
         Catch ex As Exception
 

@@ -667,8 +667,8 @@ Public Sub InitFromRegistry(ByVal ipDoc As ESRI.ArcGIS.Framework.IDocument)
     Dim sExtensionCategory As String
 
     Dim arcCommandItem As ArcCommandItemConfig
-    Dim ipCompMgr As ESRI.ArcGIS.esriSystem.IComponentCategoryInfo
-    Dim ipCompCat As ESRI.ArcGIS.esriSystem.IComponentCategoryManager
+    Dim ipCatInfo As ESRI.ArcGIS.esriSystem.IComponentCategoryInfo
+    Dim ipCatMgr As ESRI.ArcGIS.esriSystem.IComponentCategoryManager
     Dim ipCmdBars As ESRI.ArcGIS.Framework.ICommandBars = Nothing
     If Not ipDoc Is Nothing Then
         ipCmdBars = ipDoc.CommandBars()
@@ -688,8 +688,8 @@ Public Sub InitFromRegistry(ByVal ipDoc As ESRI.ArcGIS.Framework.IDocument)
 
 
 
-    ipCompCat = New ESRI.ArcGIS.esriSystem.ComponentCategoryManager
-    ipCompMgr = ipCompCat
+    ipCatMgr = New ESRI.ArcGIS.esriSystem.ComponentCategoryManager
+    ipCatInfo = ipCatMgr
 
     Dim uid As ESRI.ArcGIS.esriSystem.UID
     Dim ipEnumUID As ESRI.ArcGIS.esriSystem.IEnumUID
@@ -700,7 +700,7 @@ Public Sub InitFromRegistry(ByVal ipDoc As ESRI.ArcGIS.Framework.IDocument)
     Try
         uid = New ESRI.ArcGIS.esriSystem.UID
         uid.Value = "{B56A7C42-83D4-11D2-A2E9-080009B6F22B}"
-        ipEnumUID = ipCompMgr.GetComponentsInCategory(uid)
+        ipEnumUID = ipCatInfo.GetComponentsInCategory(uid)
 
 
         ipEnumUID.Reset()
@@ -893,21 +893,20 @@ Public Sub InitFromRegistry(ByVal ipDoc As ESRI.ArcGIS.Framework.IDocument)
                         End If
                     Next
 
-                    Dim bCmdExist As Boolean = False
+                    Dim bAddCmd As Boolean = False
 
                     If Not ipCmdCategoryItem Is Nothing Then
                         ' A command is added when its category is new, or when that category
                         ' holds no command whose text matches the caption with "&" markers
-                        ' removed; e.g. "&Buffer" matches "Buffer". bCmdExist True means the
-                        ' command is to be added.
+                        ' removed; e.g. "&Buffer" matches "Buffer".
                         If ipCmdCategoryItem.ContainsCommandsWithText(sCaption.Replace("&", ""), True) = False Then
-                            bCmdExist = True
+                            bAddCmd = True
                         End If
                     Else
-                        bCmdExist = True
+                        bAddCmd = True
                     End If
 
-                    If bCmdExist = True Then
+                    If bAddCmd = True Then
 
                         Dim bSuccessExcept As Boolean = False
                         Try
@@ -988,7 +987,7 @@ Public Sub InitFromRegistry(ByVal ipDoc As ESRI.ArcGIS.Framework.IDocument)
         'load edit tasks
         Dim uidET As New ESRI.ArcGIS.esriSystem.UID
         uidET.Value = "{58122E50-D89C-11D2-9F25-00C04F6BC979}"
-        ipEnumUID = ipCompMgr.GetComponentsInCategory(uidET)
+        ipEnumUID = ipCatInfo.GetComponentsInCategory(uidET)
         ipEnumUID.Reset()
 
         ipuid = ipEnumUID.Next
@@ -1080,7 +1079,7 @@ Public Sub InitFromRegistry(ByVal ipDoc As ESRI.ArcGIS.Framework.IDocument)
             uid = New ESRI.ArcGIS.esriSystem.UID
             uid.Value = sConstructTasksCategoryID(lngID)
             sExtensionCategory = sConstructTasksCategoryList(lngID)
-            ipEnumUID = ipCompMgr.GetComponentsInCategory(uid)
+            ipEnumUID = ipCatInfo.GetComponentsInCategory(uid)
             ipEnumUID.Reset()
 
             ipuid = ipEnumUID.Next
@@ -1176,7 +1175,7 @@ Public Sub InitFromRegistry(ByVal ipDoc As ESRI.ArcGIS.Framework.IDocument)
         'load snap agents
         uid = New ESRI.ArcGIS.esriSystem.UID
         uid.Value = "{5844F9F6-DC03-11D2-9F26-00C04F6BC979}"
-        ipEnumUID = ipCompMgr.GetComponentsInCategory(uid)
+        ipEnumUID = ipCatInfo.GetComponentsInCategory(uid)
 
         ipEnumUID.Reset()
 
@@ -1323,8 +1322,8 @@ Public Sub InitFromRegistry(ByVal ipDoc As ESRI.ArcGIS.Framework.IDocument)
     End Try
 
     ipCmdBars = Nothing
-    ipCompCat = Nothing
-    ipCompMgr = Nothing
+    ipCatMgr = Nothing
+    ipCatInfo = Nothing
     Log("TaskAssistantStepConfiguration Done InitFromRegistry")
 
 End Sub
